@@ -12,7 +12,7 @@ Imports Newtonsoft.Json
 Public Class GetirStatus
     Private Shared _instance As GetirStatus
     Private _islemBekleyenGetirSiparisleri As List(Of String)
-    Private Const BaseUrl As String = "https://food-external-api-gateway.development.getirapi.com/food-orders/"
+    Private Shared ReadOnly BaseUrl As String = GetirLogin.ApiUrl + "food-orders/"
     Private Shared ReadOnly [Lock] As New Object()
 
     Private Sub New()
@@ -138,12 +138,12 @@ Public Class GetirStatus
     End Function
 
     Public Async Function SetStatusRestoranClose() As Task(Of Boolean)
-        Dim request = Await ExecuteOpenClose("https://food-external-api-gateway.development.getirapi.com/restaurants/status/close")
+        Dim request = Await ExecuteOpenClose(GetirLogin.ApiUrl + "restaurants/status/close")
         Return request
     End Function
 
     Public Async Function SetStatusRestoranOpen() As Task(Of Boolean)
-        Dim request = Await ExecuteOpenClose("https://food-external-api-gateway.development.getirapi.com/restaurants/status/open")
+        Dim request = Await ExecuteOpenClose(GetirLogin.ApiUrl + "restaurants/status/open")
         Return request
     End Function
 
@@ -319,7 +319,7 @@ Public Class GetirStatus
                 client.DefaultRequestHeaders.Accept.Add(New MediaTypeWithQualityHeaderValue("application/json"))
                 client.DefaultRequestHeaders.Add("token", GetirLogin.GetInstance.Login.token)
 
-                Dim httpResponseMessages As HttpResponseMessage = Await client.GetAsync("https://food-external-api-gateway.development.getirapi.com/restaurants")
+                Dim httpResponseMessages As HttpResponseMessage = Await client.GetAsync(GetirLogin.ApiUrl + "restaurants")
                 responseBody = Await httpResponseMessages.Content.ReadAsStringAsync()
 
                 If httpResponseMessages.StatusCode = HttpStatusCode.OK Then
