@@ -226,9 +226,9 @@ Public Class GetirStatus
 
                 Dim response As HttpResponseMessage = Await client.PutAsync(url, content)
 
-                ' A non-200 reply is logged here, but isSuccess stays True. This method returns
-                ' False only when a login check fails or an exception is thrown.
+                ' A non-200 reply is logged and returns False, as in Execute.
                 If response.StatusCode <> HttpStatusCode.OK Then
+                    isSuccess = False
                     ' The response body is read only when the status is not 200, so that it can be
                     ' logged.
                     responseBody = Await response.Content.ReadAsStringAsync()
