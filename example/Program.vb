@@ -17,8 +17,11 @@ Module Program
 
         getir.SetStatusOnaylandi(orderId, False)
         Console.WriteLine("Approved " + orderId)
-        ' Blocks for 61 s before it sends prepare.
+        ' Sends prepare after 61 s, holding the id in IslemBekleyenSiparisler until then.
         getir.SetStatusHazilaniyor(orderId)
+        While getir.IslemBekleyenSiparisler.Contains(orderId)
+            Thread.Sleep(100)
+        End While
         Console.WriteLine("Preparing " + orderId)
         getir.SetStatusTeslimEdildi(orderId)
         Console.WriteLine("Delivered " + orderId)
@@ -29,9 +32,6 @@ Module Program
         Console.WriteLine("Close: " & getir.SetStatusRestoranClose().Result)
 
         ' The status calls above are Async Subs: wait until their requests are done.
-        While getir.IslemBekleyenSiparisler.Contains(orderId)
-            Thread.Sleep(100)
-        End While
         Thread.Sleep(1000)
     End Sub
 End Module

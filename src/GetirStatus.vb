@@ -93,9 +93,8 @@ Public Class GetirStatus
 
         IslemBekleyenSiparisler.Add(orderId)
         ' The order id stays in IslemBekleyenSiparisler for this whole wait of 61 000 ms, about
-        ' one minute, before prepare is sent. The sleep runs before the first Await, so it blocks
-        ' the calling thread for that time.
-        Thread.Sleep(61000)
+        ' one minute, before prepare is sent. The wait is awaited, so the calling thread goes on.
+        Await Task.Delay(61000)
 
         Dim request = Await Execute(Utility.GetirStatus.BaseUrl + orderId + "/prepare")
         ' Execute turns failures into False instead of throwing, so this line runs even when the

@@ -89,8 +89,10 @@ Public Class GetirStatusTests
         Assert.True(watch.Elapsed.TotalSeconds < 30)
 
         Dim id = NewOrder(False, 1)
-        Task.Run(Sub() Getir.SetStatusHazilaniyor(id))
-        WaitFor(Function() Getir.IslemBekleyenSiparisler.Contains(id))
+        watch.Restart()
+        Getir.SetStatusHazilaniyor(id)
+        Assert.True(watch.Elapsed.TotalSeconds < 30)
+        Assert.Contains(id, Getir.IslemBekleyenSiparisler)
         Assert.False(Sent("POST food-orders/" + id + "/prepare"))
         WaitFor(Function() Sent("POST food-orders/" + id + "/prepare") AndAlso Not Getir.IslemBekleyenSiparisler.Contains(id))
         Assert.False(Sent("POST food-orders/" + later + "/prepare"))
