@@ -2,7 +2,6 @@ Imports System.Net
 Imports System.Net.Http
 Imports System.Net.Http.Headers
 Imports System.Text
-Imports System.Threading
 Imports Newtonsoft.Json
 
 ''' <summary>
