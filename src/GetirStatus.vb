@@ -72,7 +72,7 @@ Public Class GetirStatus
         If isScheduled Then
             ' The scheduled path leaves GETIR_ILERI_TARIHLI as it is, which keeps
             ' SetStatusHazilaniyor from acting on this order.
-            Dim requestScheduled = Await Execute(Utility.GetirStatus.BaseUrl + orderId + "/verify-scheduled")
+            Await Execute(BaseUrl + orderId + "/verify-scheduled")
             Return
         End If
 
@@ -80,7 +80,7 @@ Public Class GetirStatus
         ' later SetStatusHazilaniyor will go ahead for this order.
         SetIleritarihliDegil(orderId)
 
-        Dim request = Await Execute(Utility.GetirStatus.BaseUrl + orderId + "/verify")
+        Await Execute(BaseUrl + orderId + "/verify")
     End Sub
 
     Public Async Sub SetStatusHazilaniyor(ByVal orderId As String)
@@ -95,7 +95,7 @@ Public Class GetirStatus
         ' one minute, before prepare is sent. The wait is awaited, so the calling thread goes on.
         Await Task.Delay(61000)
 
-        Dim request = Await Execute(Utility.GetirStatus.BaseUrl + orderId + "/prepare")
+        Await Execute(BaseUrl + orderId + "/prepare")
         ' Execute turns failures into False instead of throwing, so this line runs even when the
         ' prepare request fails, and the id is always taken off the pending list.
         IslemBekleyenSiparisler.Remove(orderId)
@@ -108,11 +108,11 @@ Public Class GetirStatus
 
         ' Only type 2 sends deliver. Every other value, including 1, sends handover.
         If GetDeliveryType(orderId) = 2 Then ' 1:getir delivery, 2:self delivery
-            Dim requestDeliver = Await Execute(Utility.GetirStatus.BaseUrl + orderId + "/deliver")
+            Await Execute(BaseUrl + orderId + "/deliver")
             Return
         End If
 
-        Dim requestHandover = Await Execute(Utility.GetirStatus.BaseUrl + orderId + "/handover")
+        Await Execute(BaseUrl + orderId + "/handover")
     End Sub
 
     Public Async Function SetStatusIptalEdildi(ByVal orderId As String, ByVal cancelBody As CancelBody) As Task(Of Boolean)
@@ -122,8 +122,7 @@ Public Class GetirStatus
 
         ' Cancel and reject both post to the same /cancel endpoint. Only cancelBody tells them
         ' apart.
-        Dim request = Await Execute(Utility.GetirStatus.BaseUrl + orderId + "/cancel", cancelBody)
-        Return request
+        Return Await Execute(BaseUrl + orderId + "/cancel", cancelBody)
     End Function
 
     Public Async Function SetStatusRedEdildi(ByVal orderId As String, ByVal cancelBody As CancelBody) As Task(Of Boolean)
@@ -131,18 +130,15 @@ Public Class GetirStatus
             Return False
         End If
 
-        Dim request = Await Execute(Utility.GetirStatus.BaseUrl + orderId + "/cancel", cancelBody)
-        Return request
+        Return Await Execute(BaseUrl + orderId + "/cancel", cancelBody)
     End Function
 
     Public Async Function SetStatusRestoranClose() As Task(Of Boolean)
-        Dim request = Await ExecuteOpenClose(GetirLogin.ApiUrl + "restaurants/status/close")
-        Return request
+        Return Await ExecuteOpenClose(GetirLogin.ApiUrl + "restaurants/status/close")
     End Function
 
     Public Async Function SetStatusRestoranOpen() As Task(Of Boolean)
-        Dim request = Await ExecuteOpenClose(GetirLogin.ApiUrl + "restaurants/status/open")
-        Return request
+        Return Await ExecuteOpenClose(GetirLogin.ApiUrl + "restaurants/status/open")
     End Function
 
     ''' <summary>
